@@ -145,8 +145,8 @@ Public Class domainquery
                ' The buffer is reallocated and zeroed on every pass. A read that returns nothing
                ' leaves byte 0 at zero, which ends the loop.
                ReDim mybytes2(c.ReceiveBufferSize)
-               s.Read(mybytes2, 0, c.ReceiveBufferSize)
-               incoming = System.Text.Encoding.UTF8.GetString(mybytes2)
+               Dim count As Integer = s.Read(mybytes2, 0, c.ReceiveBufferSize)
+               incoming = System.Text.Encoding.UTF8.GetString(mybytes2, 0, count)
                ' Line feeds become "<br>" here, and the referral regex below depends on "<br>"
                ' marking the end of a line.
                whois += incoming.Replace(vbLf, "<br>")
@@ -202,8 +202,8 @@ Public Class domainquery
             Dim mybytes2() As Byte
             Do
                ReDim mybytes2(c.ReceiveBufferSize)
-               s.Read(mybytes2, 0, c.ReceiveBufferSize)
-               incoming = System.Text.Encoding.UTF8.GetString(mybytes2)
+               Dim count As Integer = s.Read(mybytes2, 0, c.ReceiveBufferSize)
+               incoming = System.Text.Encoding.UTF8.GetString(mybytes2, 0, count)
                whois += incoming.Replace(vbLf, "<br>")
             Loop While mybytes2(0) Or 0
             c.Close()

@@ -133,7 +133,7 @@ Public Class domaininfo
         Dim filetemp As String = HttpContext.Current.Server.MapPath(domaininfo.GetDatabaseName)
         Dim filetemp2 As String = HttpContext.Current.Server.MapPath("sTmp.mdb")
 
-        Dim objJRO As Object = Activator.CreateInstance(Type.GetTypeFromProgID("JRO.JetEngine"))
+        Dim objJRO As Object = CreateObject("JRO.JetEngine")
         Dim aobjArgs(1) As Object
         aobjArgs(0) = strconn
         aobjArgs(1) = strconnsource + "Jet OLEDB:Engine Type=5;"
@@ -141,7 +141,7 @@ Public Class domaininfo
 
         System.IO.File.Delete(filetemp)
         System.IO.File.Move(filetemp2, filetemp)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(objJRO)
+        If System.Runtime.InteropServices.Marshal.IsComObject(objJRO) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objJRO)
         objJRO = Nothing
     End Sub
 
@@ -312,13 +312,13 @@ Public Class ErrorLogger
 
             Else
 
-                message.Body = "There was an error on the website"""
+                message.Body = "There was an error on the website"
 
             End If
 
             Dim client As New System.Net.Mail.SmtpClient("MyMailServer")
 
-            client.UseDefaultCredentials = True
+            client.Credentials = System.Net.CredentialCache.DefaultNetworkCredentials
 
             client.Send(message)
 

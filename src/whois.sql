@@ -1,0 +1,1 @@
+CREATE TABLE whoisDomain (domain VARCHAR(60), strWhois LONGTEXT, strDate DATETIME);
