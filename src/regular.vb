@@ -5,8 +5,9 @@ Public Class regular
 
     Public Function GetWhoisServer(ByVal tld As String) As String
         Dim servers As Hashtable = New domaininfo().readserver()
-        If servers.ContainsKey(tld.ToLower()) Then
-            Return servers(tld.ToLower())
+        Dim ext As String = tld.ToLower()
+        If servers.ContainsKey(ext) Then
+            Return servers(ext)
         End If
         Return servers("else")
     End Function
