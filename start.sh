@@ -41,7 +41,7 @@ NGINX
 start nginx -c "$root/run/nginx.conf"
 # The first request compiles the site's pages; wait for it.
 for i in $(seq 60); do
-    curl -s -o /dev/null --max-time 60 http://127.0.0.1:8080/default.aspx && break
+    curl -sf -o /dev/null --max-time 60 http://127.0.0.1:8080/default.aspx && break
     sleep 1
 done
 echo "Site at http://127.0.0.1:8080/default.aspx; stop with: kill \$(cat run/pids)"
