@@ -10,11 +10,11 @@ Public Class FixturesServiceTests
         Return XDocument.Parse(dataSet).Descendants().Where(Function(e) e.Name.LocalName = "Fixtures").ToList()
     End Function
 
+    Private Shared ReadOnly ConnectionString As String = XDocument.Load(Path.Combine(Root, "src", "web.config")).Descendants("add").First(Function(e) e.@name = "DorbevelUnited").@connectionString
+
     ' Reads one number from the stand-in through SqlClient.
     Private Shared Function Scalar(ByVal sql As String) As Integer
-        Dim config As XDocument = XDocument.Load(Path.Combine(Root, "src", "web.config"))
-        Dim connectionString As String = config.Descendants("add").First(Function(e) e.@name = "DorbevelUnited").@connectionString
-        Using connection As New SqlConnection(connectionString)
+        Using connection As New SqlConnection(ConnectionString)
             Dim command As New SqlCommand(sql, connection)
             command.Parameters.AddWithValue("@FixtureID", 1)
             connection.Open()
