@@ -66,9 +66,15 @@ Public Class ToDecry
 
         connection.Open()
 
-        command.ExecuteNonQuery()
+        Try
 
-        connection.Close()
+            command.ExecuteNonQuery()
+
+        Finally
+
+            connection.Close()
+
+        End Try
 
     End Sub
 
@@ -89,9 +95,15 @@ Public Class ToDecry
 
         connection.Open()
 
-        command.ExecuteNonQuery()
+        Try
 
-        connection.Close()
+            command.ExecuteNonQuery()
+
+        Finally
+
+            connection.Close()
+
+        End Try
 
         If (goalFor) Then
 

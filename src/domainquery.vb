@@ -120,9 +120,9 @@ Public Class domainquery
    ''' come back as "ErrorN" or "server busy" rather than exceptions.
    ''' </summary>
    Protected Function QueryWhoisWithReferral(ByVal whoisserver As String, ByVal requestdomain As String) As String
+      Dim c As New Net.Sockets.TcpClient
       Try
          Dim whois As String = ""
-         Dim c As New Net.Sockets.TcpClient
          Try
             c.Connect(whoisserver, 43)
          Catch
@@ -159,7 +159,7 @@ Public Class domainquery
             Dim reg As Match = Regex.Match(whois, "Whois Server:([^<]*)<br>")
             Dim registrar As String = reg.Groups(1).Value()
 
-            registrar = Trim(registrar).Replace(" ", "")
+            registrar = registrar.Trim().Replace(" ", "")
 
             ' The registrar's reply replaces the registry's reply entirely, so only the
             ' registrar's answer is classified.
@@ -169,6 +169,7 @@ Public Class domainquery
          Return whois
       Catch e As Exception
          ' Any exception maps to "server busy", which the caller shows as busy and never caches.
+         c.Close()
          Return "server busy"
 
       End Try
@@ -178,10 +179,10 @@ Public Class domainquery
    ''' Makes a single whois query with no referral handling.
    ''' </summary>
    Protected Function QueryWhoisServer(ByVal whoisserver As String, ByVal requestdomain As String) As String
+      Dim c As New Net.Sockets.TcpClient
       Try
          Dim whois As String = ""
 
-         Dim c As New Net.Sockets.TcpClient
          Try
             c.Connect(whoisserver, 43)
          Catch
@@ -212,6 +213,7 @@ Public Class domainquery
          c.Close()
          Return "Error6"
       Catch e As Exception
+         c.Close()
          Return "server busy"
       End Try
    End Function

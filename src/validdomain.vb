@@ -184,6 +184,7 @@ Public Class domaininfo
 
             DelAll = True
         Catch ex As Exception
+            Conn.Close()
             DelAll = False
         End Try
 
@@ -312,7 +313,7 @@ Public Class ErrorLogger
 
             Else
 
-                message.Body = "There was an error on the website"
+                message.Body = "There was an error on the website: " & errorMessage
 
             End If
 

@@ -25,6 +25,7 @@ Public Class DomainLookupTests
     <InlineData("slow.com", ">Timed out<")>
     <InlineData("busy.com", ">Server busy<")>
     <InlineData("limited.com", ">Server busy<")>
+    <InlineData("swamped.com", ">Server busy<")>
     <InlineData("example.org", ">Server busy<")>
     <InlineData("odd.com", ">Please try again<")>
     Public Sub RepliesAreClassified(ByVal domain As String, ByVal row As String)
@@ -35,7 +36,7 @@ Public Class DomainLookupTests
     Public Sub DefiniteRepliesAreCachedForTheView()
         Lookup("dorbevel.com")
         Lookup("busy.com")
-        Assert.Contains("Registrant: Dorbevel United Football Club<br>", GetPage("view.aspx?dom=dorbevel.com"))
+        Assert.Contains("Registrant: Dorbevel United Football Club" & vbCr & "<br>", GetPage("view.aspx?dom=dorbevel.com"))
         Assert.DoesNotContain("server busy", GetPage("view.aspx?dom=busy.com"))
     End Sub
 

@@ -1,6 +1,6 @@
 ' Stand-in for the whois servers that the site asks: answers whois queries on port 43 of the
 ' address it is given, from a data file of records ("## NAME" starts a record; the lines after it
-' are the reply). An unknown domain gets: No match for "NAME".
+' are the reply, each ended with CRLF). An unknown domain gets: No match for "NAME".
 ' Usage: mono Whois.exe ADDRESS RECORDS-FILE
 Imports System.IO
 Imports System.Net
@@ -17,7 +17,7 @@ Module Whois
                 name = line.Substring(3).Trim()
                 records(name) = ""
             ElseIf name IsNot Nothing Then
-                records(name) &= line & vbLf
+                records(name) &= line & vbCrLf
             End If
         Next
         Dim listener As New TcpListener(IPAddress.Parse(args(0)), 43)
@@ -28,7 +28,7 @@ Module Whois
                 Dim query As String = New StreamReader(stream, Encoding.UTF8).ReadLine().Trim()
                 Dim reply As String = Nothing
                 If Not records.TryGetValue(query, reply) Then
-                    reply = "No match for """ & query.ToUpper() & """." & vbLf
+                    reply = "No match for """ & query.ToUpper() & """." & vbCrLf
                 End If
                 Dim bytes As Byte() = Encoding.UTF8.GetBytes(reply)
                 stream.Write(bytes, 0, bytes.Length)
