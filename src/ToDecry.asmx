@@ -1,1 +1,1 @@
-<%@ WebService Language="VB" Class="ToDecry" %>
+<%@ WebService Language="VB" Class="FixturesService" %>

@@ -5,7 +5,7 @@ Imports System.Data.SqlClient
 Imports System.Configuration
 Imports System.Web
 
-Public Class ToDecry
+Public Class FixturesService
 
 
     <WebMethod()> _
