@@ -105,7 +105,7 @@ Public Class FixturesService
 
         End Try
 
-        If (goalFor) Then
+        If goalFor Then
 
             AddGoal(fixtureID, playerID, goalTime)
 
