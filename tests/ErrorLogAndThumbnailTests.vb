@@ -13,7 +13,7 @@ Public Class ErrorLogAndThumbnailTests
         Using picture As New Bitmap(80, 40)
             picture.Save(source, ImageFormat.Png)
         End Using
-        ToAuthorization.CreateThumbnail(source, destination)
+        ImageThumbnail.CreateThumbnail(source, destination)
         Using thumbnail As Image = Image.FromFile(destination)
             Assert.Equal(ImageFormat.Gif.Guid, thumbnail.RawFormat.Guid)
             Assert.Equal(New Size(20, 10), thumbnail.Size)

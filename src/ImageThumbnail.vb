@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Imaging
 
-Public Class ToAuthorization
+Public Class ImageThumbnail
 
     Public Shared Sub CreateThumbnail(ByVal sourcePath As String, ByVal destinationPath As String)
         Dim img As Image
