@@ -20,7 +20,7 @@ Public Class domainquery
       Dim parts() As String
       Dim partcount As Integer
       Dim dc As domaininfo
-      Dim reg As regular
+      Dim settings As sitesettings
       Dim domaincontrollers As Hashtable
       Dim tld As String
       Dim whois As String
@@ -37,11 +37,11 @@ Public Class domainquery
       ' Purging runs before the cache lookup, so an entry from an earlier day is never served.
       PurgeExpired()
       dc = New domaininfo
-      reg = New regular
+      settings = New sitesettings
       domaincontrollers = New Hashtable
       domaincontrollers = dc.readserver()
       tld = parts(partcount - 1)
-      whoisserver = reg.GetWhoisServer(tld)
+      whoisserver = settings.GetWhoisServer(tld)
       whois = dc.GetWhois(requestdomain)
       ' A live query happens only when the cache returns "null". The queried flag makes sure that
       ' only fresh answers are written back.
@@ -56,28 +56,28 @@ Public Class domainquery
          ' The tests run in order and the first match wins. A reply containing both "not found"
          ' and "status" therefore shows as unregistered.
          If lowerwhois.Contains("no match") Or lowerwhois.Contains("not found") Then
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='unregistered'>" & reg.GetText("unregistered") & "</td> <td> <a class='result' href='" & dc.registrationPage() & "?dom=" & urldomain & "'>" & reg.GetText("register") & "</a></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='unregistered'>" & settings.GetText("unregistered") & "</td> <td> <a class='result' href='" & dc.registrationPage() & "?dom=" & urldomain & "'>" & settings.GetText("register") & "</a></td></tr>"
             found = 1
          End If
       End If
 
       If found = 0 Then
          If lowerwhois.Contains("reserved list") Then
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='reserved'>" & reg.GetText("reserved") & "</td> <td><a class='result' href='view.aspx?dom=" & urldomain & "'>" & reg.GetText("view") & "</a></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='reserved'>" & settings.GetText("reserved") & "</td> <td><a class='result' href='view.aspx?dom=" & urldomain & "'>" & settings.GetText("view") & "</a></td></tr>"
             found = 1
          End If
       End If
 
       If found = 0 Then
          If lowerwhois.Contains("status") Or lowerwhois.Contains("sponsoring registrar") Or lowerwhois.Contains("active") Or lowerwhois.Contains("registrant") Or lowerwhois.Contains("administrative") Or lowerwhois.Contains("updated") Or lowerwhois.Contains("creation") Or lowerwhois.Contains("expires") Or lowerwhois.Contains("expiration") Then
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='registered'>" & reg.GetText("registered") & "</td> <td><a class='result' href='view.aspx?dom=" & urldomain & "'>" & reg.GetText("view") & "</a></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='registered'>" & settings.GetText("registered") & "</td> <td><a class='result' href='view.aspx?dom=" & urldomain & "'>" & settings.GetText("view") & "</a></td></tr>"
             found = 1
          End If
       End If
 
       If found = 0 Then
          If lowerwhois.Contains("not available") Then
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='prohibited'>" & reg.GetText("prohibited") & "</td> <td><a class='result' href='view.aspx?dom=" & urldomain & "'>" & reg.GetText("view") & "</a></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='prohibited'>" & settings.GetText("prohibited") & "</td> <td><a class='result' href='view.aspx?dom=" & urldomain & "'>" & settings.GetText("view") & "</a></td></tr>"
             found = 1
          End If
       End If
@@ -90,14 +90,14 @@ Public Class domainquery
 
       If found = 0 Then
          If lowerwhois.Contains("timed out") Then
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & reg.GetText("timedout") & "</td> <td></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & settings.GetText("timedout") & "</td> <td></td></tr>"
             found = 1
          End If
       End If
 
       If found = 0 Then
          If lowerwhois.Contains("server busy") Then
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & reg.GetText("serverbusy") & "</td><td></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & settings.GetText("serverbusy") & "</td><td></td></tr>"
             found = 1
          End If
       End If
@@ -106,9 +106,9 @@ Public Class domainquery
          ' Short replies are treated as busy. For example, "Error1" (6 characters) matches none of
          ' the keywords and lands here.
          If lowerwhois.Trim().Length < 30 Then
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & reg.GetText("serverbusy") & "</td><td></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & settings.GetText("serverbusy") & "</td><td></td></tr>"
          Else
-            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & reg.GetText("tryagain") & "</td><td></td></tr>"
+            returnstring = vbLf & "<tr><td class='result'><b>" & htmldomain & "</b></td><td class='otherstatus'>" & settings.GetText("tryagain") & "</td><td></td></tr>"
          End If
       End If
 

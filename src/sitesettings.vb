@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Reads the whois server for a TLD and the page texts from the files that setting.xml names.
 ''' </summary>
-Public Class regular
+Public Class sitesettings
 
     Public Function GetWhoisServer(ByVal tld As String) As String
         Dim servers As Hashtable = New domaininfo().readserver()
