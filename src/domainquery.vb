@@ -21,7 +21,6 @@ Public Class domainquery
       Dim partcount As Integer
       Dim dc As domaininfo
       Dim settings As sitesettings
-      Dim domaincontrollers As Hashtable
       Dim tld As String
       Dim whois As String
       Dim lowerwhois As String
@@ -38,8 +37,6 @@ Public Class domainquery
       PurgeExpired()
       dc = New domaininfo
       settings = New sitesettings
-      domaincontrollers = New Hashtable
-      domaincontrollers = dc.readserver()
       tld = parts(partcount - 1)
       whoisserver = settings.GetWhoisServer(tld)
       whois = dc.GetWhois(requestdomain)
@@ -132,7 +129,7 @@ Public Class domainquery
          Dim s As Net.Sockets.NetworkStream = c.GetStream()
          If s.CanWrite Then
             ' A whois request is the domain name followed by CRLF.
-            Dim sendBytes As [Byte]() = Encoding.UTF8.GetBytes(requestdomain & vbCrLf)
+            Dim sendBytes As Byte() = Encoding.UTF8.GetBytes(requestdomain & vbCrLf)
             s.Write(sendBytes, 0, sendBytes.Length)
          Else
             c.Close()
@@ -140,24 +137,24 @@ Public Class domainquery
          End If
          If s.CanRead Then
             Dim incoming As String = ""
-            Dim mybytes2() As Byte
+            Dim buffer() As Byte
             Do
                ' The buffer is reallocated and zeroed on every pass. A read that returns nothing
                ' leaves byte 0 at zero, which ends the loop.
-               ReDim mybytes2(c.ReceiveBufferSize)
-               Dim count As Integer = s.Read(mybytes2, 0, c.ReceiveBufferSize)
-               incoming = System.Text.Encoding.UTF8.GetString(mybytes2, 0, count)
+               ReDim buffer(c.ReceiveBufferSize)
+               Dim count As Integer = s.Read(buffer, 0, c.ReceiveBufferSize)
+               incoming = Encoding.UTF8.GetString(buffer, 0, count)
                ' Line feeds become "<br>" here, and the referral regex below depends on "<br>"
                ' marking the end of a line.
                whois += incoming.Replace(vbLf, "<br>")
-            Loop While mybytes2(0) Or 0
+            Loop While buffer(0) <> 0
          Else
             c.Close()
             Return "Error3"
          End If
          If whois.Contains("Whois Server:") Then
             Dim reg As Match = Regex.Match(whois, "Whois Server:([^<]*)<br>")
-            Dim registrar As String = reg.Groups(1).Value()
+            Dim registrar As String = reg.Groups(1).Value
 
             registrar = registrar.Trim().Replace(" ", "")
 
@@ -192,7 +189,7 @@ Public Class domainquery
          Dim s As Net.Sockets.NetworkStream = c.GetStream()
 
          If s.CanWrite Then
-            Dim sendBytes As [Byte]() = Encoding.UTF8.GetBytes(requestdomain & vbCrLf)
+            Dim sendBytes As Byte() = Encoding.UTF8.GetBytes(requestdomain & vbCrLf)
             s.Write(sendBytes, 0, sendBytes.Length)
          Else
             c.Close()
@@ -200,13 +197,13 @@ Public Class domainquery
          End If
          If s.CanRead Then
             Dim incoming As String = ""
-            Dim mybytes2() As Byte
+            Dim buffer() As Byte
             Do
-               ReDim mybytes2(c.ReceiveBufferSize)
-               Dim count As Integer = s.Read(mybytes2, 0, c.ReceiveBufferSize)
-               incoming = System.Text.Encoding.UTF8.GetString(mybytes2, 0, count)
+               ReDim buffer(c.ReceiveBufferSize)
+               Dim count As Integer = s.Read(buffer, 0, c.ReceiveBufferSize)
+               incoming = Encoding.UTF8.GetString(buffer, 0, count)
                whois += incoming.Replace(vbLf, "<br>")
-            Loop While mybytes2(0) Or 0
+            Loop While buffer(0) <> 0
             c.Close()
             Return whois
          End If
