@@ -126,21 +126,20 @@ Public Class domaininfo
 
     Public Sub CompactDatabase()
 
-        Dim domaininfo As New domaininfo
-        Dim strconn As String = domaininfo.GetConnectionString
-        Dim strconnsource As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0}sTmp.mdb;"
-        strconnsource = String.Format(strconnsource, HttpContext.Current.Server.MapPath("./"))
-        Dim filetemp As String = HttpContext.Current.Server.MapPath(domaininfo.GetDatabaseName)
-        Dim filetemp2 As String = HttpContext.Current.Server.MapPath("sTmp.mdb")
+        Dim strconn As String = GetConnectionString
+        Dim strconndestination As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source={0}sTmp.mdb;"
+        strconndestination = String.Format(strconndestination, HttpContext.Current.Server.MapPath("./"))
+        Dim filedatabase As String = HttpContext.Current.Server.MapPath(GetDatabaseName)
+        Dim filetemp As String = HttpContext.Current.Server.MapPath("sTmp.mdb")
 
         Dim objJRO As Object = CreateObject("JRO.JetEngine")
         Dim aobjArgs(1) As Object
         aobjArgs(0) = strconn
-        aobjArgs(1) = strconnsource + "Jet OLEDB:Engine Type=5;"
+        aobjArgs(1) = strconndestination + "Jet OLEDB:Engine Type=5;"
         objJRO.GetType.InvokeMember("CompactDatabase", Reflection.BindingFlags.InvokeMethod, Nothing, objJRO, aobjArgs)
 
-        System.IO.File.Delete(filetemp)
-        System.IO.File.Move(filetemp2, filetemp)
+        System.IO.File.Delete(filedatabase)
+        System.IO.File.Move(filetemp, filedatabase)
         If System.Runtime.InteropServices.Marshal.IsComObject(objJRO) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(objJRO)
         objJRO = Nothing
     End Sub
@@ -172,12 +171,12 @@ Public Class domaininfo
         Dim Conn As New OleDbConnection
         Dim DataCmd As New OleDbCommand
 
-        Dim SQLInsert As String
-        SQLInsert = "DELETE * FROM [whoisDomain]"
+        Dim SQLDelete As String
+        SQLDelete = "DELETE * FROM [whoisDomain]"
 
         Try
             Conn = New OleDbConnection(GetConnectionString)
-            DataCmd = New OleDbCommand(SQLInsert, Conn)
+            DataCmd = New OleDbCommand(SQLDelete, Conn)
             Conn.Open()
             DataCmd.ExecuteNonQuery()
             Conn.Close()
